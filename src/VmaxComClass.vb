@@ -134,6 +134,7 @@ Public Class VmaxComClass
     Private Const COMMAND_ANSWER As UInt32 = 4
 
     ' Importación de la librería de comunicación
+#If Not VMAXFPI_STUB Then
     Private Declare Sub GetApiVersion Lib "vmaxfpi.dll" (ByRef szVersion As String)
     ''' <summary>
     ''' Declare without Ansi or Unicode marshals String parameters as ANSI. The reads pass a buffer
@@ -150,6 +151,7 @@ Public Class VmaxComClass
     Private Declare Function GetMessageField Lib "vmaxfpi.dll" (ByRef szField As String, ByRef lFieldLength As UInt32, ByVal lAnswerField As UInt32) As UInt32
     Private Declare Function Fletcher16 Lib "vmaxfpi.dll" (ByRef szField As String, ByVal lFieldLength As UInt32, ByRef parm As String) As UInt16
     Private Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Integer)
+#End If
 
     ''' <summary>
     ''' Returns the class name, version and country code, followed by the text from GetApiVersion.
