@@ -15,8 +15,42 @@ Friend Module Printer
         End Sub
     End Class
 
+    ''' <summary>A fiscal receipt: amounts in cents, Paid by payment method 1 to 10.</summary>
+    Private Class Receipt
+        Public Nif As String = ""
+        Public Type As Integer
+        Public State As Integer
+        Public Sales, ItemDiscounts, ItemSurcharges, GlobalDiscounts, GlobalSurcharges, Itbis, Donations As Long
+        Public ItemsTaxed, ItemsExempt, DiscountsApplied, Payments, DonationCount As Integer
+        Public Rates As New HashSet(Of Long)
+        Public Paid(10) As Long
+
+        Public Function Net() As Long
+            Return Sales - ItemDiscounts + ItemSurcharges - GlobalDiscounts + GlobalSurcharges
+        End Function
+
+        Public Function Due() As Long
+            Return Net() + Itbis + Donations
+        End Function
+
+        Public Function TotalPaid() As Long
+            Return Paid.Sum()
+        End Function
+
+        Public Function Change() As Long
+            Return Math.Max(0, TotalPaid() - Due())
+        End Function
+    End Class
+
     Private Const UNKNOWN_COMMAND As Integer = &H101
     Private Const REFUSED_VALUE As Integer = &H102
+    Private Const DOCUMENT_OPEN As Integer = &H201
+    Private Const NOT_OPEN As Integer = &H202
+
+    Private ReadOnly receiptNames() As String = {"FACTURA PARA CONSUMIDOR FINAL", "FACTURA CON VALOR FISCAL",
+                                                 "NOTA DE CREDITO A CONSUMIDOR FINAL", "NOTA DE CREDITO CON VALOR FISCAL"}
+    Private ReadOnly paymentNames() As String = {"EFECTIVO", "CHEQUE", "TARJETA DE CREDITO", "TARJETA DE DEBITO", "TP",
+                                                 "CUPON", "OTROS 1", "OTROS 2", "OTROS 3", "NOTA DE CREDITO"}
 
     Private ReadOnly serial As String = "VMX0001234567"
     Private ReadOnly inventory As String = "INV-2026-000042"
@@ -28,6 +62,10 @@ Friend Module Printer
     Private mode As Integer
     Private openDocument As Integer
     Private clockOffset As TimeSpan
+    Private current As Receipt
+    Private lastClosed As Receipt
+    Private nextNif As Integer = 1
+    Private fiscalIssued As Integer
     Private request As List(Of String)
     Private data As List(Of String)
 
@@ -59,6 +97,7 @@ Friend Module Printer
                 Put(8, "0")
                 Put(10, "VMX-T80")
                 Put(11, "Stand-in thermal printer")
+                Put(13, fiscalIssued)
             Case &H402
                 Put(5, serial)
                 Put(6, inventory)
@@ -110,6 +149,138 @@ Friend Module Printer
                 Dim drawer As Integer = OptionByte()
                 If drawer <> 1 AndAlso drawer <> 2 Then Throw New Refusal(REFUSED_VALUE)
                 Print("[drawer " & drawer & " opened]")
+            Case &HA01
+                If openDocument <> 0 Then Throw New Refusal(DOCUMENT_OPEN)
+                Dim type As Integer = OptionByte() And 63
+                If type > 7 Then Throw New Refusal(REFUSED_VALUE)
+                current = New Receipt With {.Nif = Format(nextNif, "00000000"), .Type = type, .State = 1}
+                nextNif += 1
+                openDocument = 1
+                PrintLines(header)
+                Print(receiptNames(type Mod 4) & If(Asc(Field(2)(0)) = 1, " (OFF-LINE)", ""))
+                Print("NIF " & current.Nif & "  NCF " & Field(7))
+                PrintLines({Field(8), Field(9), Field(10)})
+            Case &HA02
+                Dim r As Receipt = OpenReceipt()
+                Dim amount As Long = Number(13) * Number(14)
+                Dim rate As Long = Number(15)
+                If rate > 999 Then Throw New Refusal(REFUSED_VALUE)
+                Dim tax As Long = (amount * rate + 500) \ 1000
+                Select Case OptionByte()
+                    Case 1
+                        r.ItemDiscounts += amount
+                        r.Itbis -= tax
+                        r.DiscountsApplied += 1
+                    Case 2
+                        r.ItemSurcharges += amount
+                        r.Itbis += tax
+                        r.DiscountsApplied += 1
+                    Case Else
+                        r.Sales += amount
+                        r.Itbis += tax
+                        If rate = 0 Then
+                            r.ItemsExempt += 1
+                        Else
+                            r.ItemsTaxed += 1
+                            r.Rates.Add(rate)
+                        End If
+                End Select
+                PrintLines(request.Skip(2).Take(10))
+                Print(Number(13) & " x " & Money(Number(14)) & "  " & Money(amount) & If(OptionByte() = 1, "-", ""))
+            Case &HA03
+                Put(5, OpenReceipt().Due())
+            Case &HA04
+                Dim r As Receipt = OpenReceipt()
+                Dim amount As Long = Number(4)
+                Select Case OptionByte()
+                    Case 0
+                        If amount >= r.Due() Then Throw New Refusal(REFUSED_VALUE)
+                        r.GlobalDiscounts += amount
+                    Case 1
+                        r.GlobalSurcharges += amount
+                    Case Else
+                        Throw New Refusal(REFUSED_VALUE)
+                End Select
+                r.DiscountsApplied += 1
+                Print(Field(3) & "  " & If(OptionByte() = 0, "-", "+") & Money(amount))
+                Put(5, r.Due())
+            Case &HA05
+                Dim r As Receipt = OpenReceipt()
+                Dim method As Integer = Array.IndexOf({"001", "002", "003", "004", "005", "006", "007", "008", "009", "010"}, Field(3)) + 1
+                If method = 0 Then Throw New Refusal(REFUSED_VALUE)
+                Dim amount As Long = Number(4)
+                r.Paid(method) += amount
+                r.Payments += 1
+                Print(paymentNames(method - 1) & "  " & Money(amount))
+                PrintLines({Field(5), Field(6), Field(7)})
+                Put(5, r.TotalPaid())
+                Put(6, r.Change())
+            Case &HA06
+                Dim r As Receipt = OpenReceipt()
+                If r.TotalPaid() < r.Due() Then Throw New Refusal(&H203)
+                r.State = 2
+                openDocument = 0
+                lastClosed = r
+                fiscalIssued += 1
+                PrintTotals(r)
+                PrintLines(footer)
+                Put(5, r.Nif)
+                Put(6, r.Due())
+                Put(7, r.Change())
+            Case &HA07
+                OpenReceipt().State = 3
+                openDocument = 0
+                Print("*** CANCELADO ***")
+            Case &HA0A
+                Dim r As Receipt = If(current, New Receipt)
+                Put(5, r.Nif)
+                Put(6, r.Type)
+                Put(7, r.Sales)
+                Put(8, r.Net())
+                Put(9, r.Itbis)
+                Put(10, r.ItemsTaxed)
+                Put(11, r.ItemsExempt)
+                Put(12, mode)
+                Put(13, r.DiscountsApplied)
+                Put(14, "2")
+                Put(15, r.Rates.Count)
+                Put(16, r.TotalPaid())
+                Put(17, r.Payments)
+                Put(18, r.Change())
+                Put(19, r.DonationCount)
+                Put(21, r.State)
+                Put(22, r.ItemDiscounts)
+                Put(23, r.GlobalDiscounts)
+                Put(24, r.ItemSurcharges)
+                Put(25, r.GlobalSurcharges)
+            Case &HA0C
+                Dim r As Receipt = If(current, New Receipt)
+                Put(5, r.TotalPaid())
+                Put(6, r.Donations)
+                Put(7, r.Due())
+                Put(8, r.Change())
+                For method As Integer = 1 To 10
+                    Put(8 + 2 * method, r.Paid(method))
+                Next
+            Case &HA10
+                Dim r As Receipt = OpenReceipt()
+                Dim amount As Long = Number(4)
+                r.Donations += amount
+                r.DonationCount += 1
+                Print(Field(3) & "  " & Money(amount))
+                Put(5, r.Change())
+            Case &HA12
+                OpenReceipt()
+                Print(Field(3))
+            Case &HA30
+                If lastClosed Is Nothing Then Throw New Refusal(NOT_OPEN)
+                If OptionByte() = 1 Then
+                    Print("COPIA  NIF " & lastClosed.Nif)
+                    PrintTotals(lastClosed)
+                End If
+                Put(5, lastClosed.Nif)
+                Put(6, lastClosed.Due())
+                Put(7, lastClosed.Change())
             Case Else
                 Throw New Refusal(UNKNOWN_COMMAND)
         End Select
@@ -118,6 +289,19 @@ Friend Module Printer
     ''' <summary>Request field n, from 1; "" where the request has none.</summary>
     Private Function Field(ByVal n As Integer) As String
         Return If(n <= request.Count, request(n - 1), "")
+    End Function
+
+    ''' <summary>Request field n as a whole number: digits only, else the value is refused.</summary>
+    Private Function Number(ByVal n As Integer) As Long
+        Dim value As Long
+        If Not Long.TryParse(Field(n), NumberStyles.None, CultureInfo.InvariantCulture, value) Then Throw New Refusal(REFUSED_VALUE)
+        Return value
+    End Function
+
+    ''' <summary>The open receipt; a command that needs one is refused without it.</summary>
+    Private Function OpenReceipt() As Receipt
+        If openDocument <> 1 Then Throw New Refusal(NOT_OPEN)
+        Return current
     End Function
 
     ''' <summary>The second byte of field 2, which carries a command's type or option.</summary>
@@ -133,11 +317,29 @@ Friend Module Printer
     End Function
 
     ''' <summary>Sets reply data field n (from 5), leaving any skipped field empty.</summary>
-    Private Sub Put(ByVal n As Integer, ByVal value As String)
+    Private Sub Put(ByVal n As Integer, ByVal value As Object)
         While data.Count < n - 4
             data.Add("")
         End While
-        data(n - 5) = value
+        data(n - 5) = CStr(value)
+    End Sub
+
+    Private Function Money(ByVal cents As Long) As String
+        Return (cents / 100).ToString("0.00", CultureInfo.InvariantCulture)
+    End Function
+
+    Private Sub PrintTotals(ByVal r As Receipt)
+        Print("SUBTOTAL  " & Money(r.Net()))
+        Print("ITBIS  " & Money(r.Itbis))
+        Print("TOTAL  " & Money(r.Due()))
+        Print("CAMBIO  " & Money(r.Change()))
+    End Sub
+
+    ''' <summary>Prints the lines that hold text; an empty line or a line of Chr(255) is not printed.</summary>
+    Private Sub PrintLines(ByVal lines As IEnumerable(Of String))
+        For Each text As String In lines
+            If text.Trim(" "c, Chr(0), Chr(255)) <> "" Then Print(text)
+        Next
     End Sub
 
     Private Function Clock() As DateTime
