@@ -24,6 +24,7 @@ Friend Module Printer
         Public ItemsTaxed, ItemsExempt, DiscountsApplied, Payments, DonationCount As Integer
         Public Rates As New HashSet(Of Long)
         Public Paid(10) As Long
+        Public Day As Day
 
         Public Function Net() As Long
             Return Sales - ItemDiscounts + ItemSurcharges - GlobalDiscounts + GlobalSurcharges
@@ -40,6 +41,19 @@ Friend Module Printer
         Public Function Change() As Long
             Return Math.Max(0, TotalPaid() - Due())
         End Function
+    End Class
+
+    ''' <summary>
+    ''' A fiscal day: Net and Itbis by receipt group (sales to final consumer and fiscal credit,
+    ''' credit notes to each); ZDate and ZTime once its Z is made.
+    ''' </summary>
+    Private Class Day
+        Public OpenDate, OpenTime, ZDate, ZTime As String
+        Public Number, Fiscal, NonFiscal, Cancelled As Integer
+        Public FirstNif As String = ""
+        Public LastNif As String = ""
+        Public Net(3), Itbis(3) As Long
+        Public Discounts, Donations, Paid As Long
     End Class
 
     Private Const UNKNOWN_COMMAND As Integer = &H101
@@ -66,6 +80,12 @@ Friend Module Printer
     Private lastClosed As Receipt
     Private nextNif As Integer = 1
     Private fiscalIssued As Integer
+    Private nonFiscalIssued As Integer
+    Private ReadOnly closings As New List(Of Day)
+    Private ReadOnly transactions As New List(Of Receipt)
+    Private today As Day = NewDay()
+    Private report As Queue(Of Object)
+    Private reportNext As Integer
     Private request As List(Of String)
     Private data As List(Of String)
 
@@ -97,7 +117,9 @@ Friend Module Printer
                 Put(8, "0")
                 Put(10, "VMX-T80")
                 Put(11, "Stand-in thermal printer")
+                Put(12, closings.Count)
                 Put(13, fiscalIssued)
+                Put(14, nonFiscalIssued)
             Case &H402
                 Put(5, serial)
                 Put(6, inventory)
@@ -149,12 +171,72 @@ Friend Module Printer
                 Dim drawer As Integer = OptionByte()
                 If drawer <> 1 AndAlso drawer <> 2 Then Throw New Refusal(REFUSED_VALUE)
                 Print("[drawer " & drawer & " opened]")
+            Case &H801
+                If openDocument <> 0 Then Throw New Refusal(DOCUMENT_OPEN)
+                today.ZDate = Clock().ToString("yyyyMMdd")
+                today.ZTime = Clock().ToString("HHmmss")
+                closings.Add(today)
+                PrintDay("REPORTE Z " & today.Number, today)
+                Put(5, today.Number)
+                today = NewDay()
+            Case &H805
+                PrintDay("REPORTE X", today)
+            Case &H80A
+                Put(5, today.OpenDate)
+                Put(6, today.OpenTime)
+                Put(7, today.Number)
+                Put(8, today.Fiscal)
+                Put(9, today.NonFiscal)
+                Put(10, today.Cancelled)
+                Put(11, today.FirstNif)
+                Put(12, today.LastNif)
+                For group As Integer = 0 To 3
+                    Put(13 + 2 * group, today.Net(group))
+                    Put(14 + 2 * group, today.Itbis(group))
+                Next
+                Put(21, today.Discounts)
+                Put(26, today.Donations)
+            Case &H901, &H902, &H951, &H952
+                Dim byDate As Boolean = (command And 1) = 1
+                Dim low As Long = If(byDate, DateNumber(3), Number(3))
+                Dim high As Long = If(byDate, DateNumber(4), Number(4))
+                If low > high Then Throw New Refusal(REFUSED_VALUE)
+                Dim within As Func(Of String, Integer, Boolean) =
+                    Function(dayDate, number) low <= If(byDate, CLng(dayDate), number) AndAlso If(byDate, CLng(dayDate), number) <= high
+                If command < &H950 Then
+                    report = New Queue(Of Object)(closings.Where(Function(d) within(d.ZDate, d.Number)))
+                    reportNext = &H920
+                    Print("REPORTE DE CIERRES Z " & low & " - " & high)
+                Else
+                    report = New Queue(Of Object)(transactions.Where(Function(r) within(r.Day.OpenDate, r.Day.Number)))
+                    reportNext = &H970
+                    Print("REPORTE DE TRANSACCIONES " & low & " - " & high)
+                End If
+                Put(5, report.Count)
+            Case &H920, &H970
+                If reportNext <> command OrElse report.Count = 0 Then Throw New Refusal(NOT_OPEN)
+                If command = &H920 Then
+                    Dim d As Day = report.Dequeue()
+                    PrintDay("CIERRE Z " & d.Number & "  " & d.ZDate & " " & d.ZTime, d)
+                    Put(5, d.Number)
+                    Put(6, d.ZDate)
+                    Put(35, d.Paid)
+                Else
+                    Dim r As Receipt = report.Dequeue()
+                    Print("NIF " & r.Nif & "  " & r.Day.OpenDate & "  Z " & r.Day.Number & "  " & Money(r.Due()))
+                End If
+            Case &H921, &H971
+                If reportNext <> command - 1 Then Throw New Refusal(NOT_OPEN)
+                reportNext = 0
+                Print("FIN DEL REPORTE")
             Case &HA01
                 If openDocument <> 0 Then Throw New Refusal(DOCUMENT_OPEN)
                 Dim type As Integer = OptionByte() And 63
                 If type > 7 Then Throw New Refusal(REFUSED_VALUE)
                 current = New Receipt With {.Nif = Format(nextNif, "00000000"), .Type = type, .State = 1}
                 nextNif += 1
+                If today.FirstNif = "" Then today.FirstNif = current.Nif
+                today.LastNif = current.Nif
                 openDocument = 1
                 PrintLines(header)
                 Print(receiptNames(type Mod 4) & If(Asc(Field(2)(0)) = 1, " (OFF-LINE)", ""))
@@ -222,6 +304,14 @@ Friend Module Printer
                 openDocument = 0
                 lastClosed = r
                 fiscalIssued += 1
+                today.Fiscal += 1
+                today.Net(r.Type Mod 4) += r.Net()
+                today.Itbis(r.Type Mod 4) += r.Itbis
+                today.Discounts += r.ItemDiscounts + r.GlobalDiscounts
+                today.Donations += r.Donations
+                today.Paid += r.TotalPaid()
+                r.Day = today
+                transactions.Add(r)
                 PrintTotals(r)
                 PrintLines(footer)
                 Put(5, r.Nif)
@@ -230,6 +320,7 @@ Friend Module Printer
             Case &HA07
                 OpenReceipt().State = 3
                 openDocument = 0
+                today.Cancelled += 1
                 Print("*** CANCELADO ***")
             Case &HA0A
                 Dim r As Receipt = If(current, New Receipt)
@@ -281,6 +372,19 @@ Friend Module Printer
                 Put(5, lastClosed.Nif)
                 Put(6, lastClosed.Due())
                 Put(7, lastClosed.Change())
+            Case &HE01
+                If openDocument <> 0 Then Throw New Refusal(DOCUMENT_OPEN)
+                openDocument = 2
+                Print("DOCUMENTO NO FISCAL")
+            Case &HE02
+                If openDocument <> 2 Then Throw New Refusal(NOT_OPEN)
+                Print(Field(3))
+            Case &HE06
+                If openDocument <> 2 Then Throw New Refusal(NOT_OPEN)
+                openDocument = 0
+                today.NonFiscal += 1
+                nonFiscalIssued += 1
+                If OptionByte() = 1 Then Print("[paper cut]")
             Case Else
                 Throw New Refusal(UNKNOWN_COMMAND)
         End Select
@@ -296,6 +400,13 @@ Friend Module Printer
         Dim value As Long
         If Not Long.TryParse(Field(n), NumberStyles.None, CultureInfo.InvariantCulture, value) Then Throw New Refusal(REFUSED_VALUE)
         Return value
+    End Function
+
+    ''' <summary>Request field n as a date "aaaammdd", else the value is refused.</summary>
+    Private Function DateNumber(ByVal n As Integer) As Long
+        Dim value As DateTime
+        If Not DateTime.TryParseExact(Field(n), "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, value) Then Throw New Refusal(REFUSED_VALUE)
+        Return CLng(Field(n))
     End Function
 
     ''' <summary>The open receipt; a command that needs one is refused without it.</summary>
@@ -327,6 +438,21 @@ Friend Module Printer
     Private Function Money(ByVal cents As Long) As String
         Return (cents / 100).ToString("0.00", CultureInfo.InvariantCulture)
     End Function
+
+    ''' <summary>A new day, opened now, that will get the next Z number.</summary>
+    Private Function NewDay() As Day
+        Return New Day With {.OpenDate = Clock().ToString("yyyyMMdd"), .OpenTime = Clock().ToString("HHmmss"), .Number = closings.Count + 1}
+    End Function
+
+    Private Sub PrintDay(ByVal title As String, ByVal d As Day)
+        Print(title)
+        Print("JORNADA " & d.OpenDate & " " & d.OpenTime & "  NIF " & d.FirstNif & " - " & d.LastNif)
+        Print("DOCUMENTOS FISCALES " & d.Fiscal & "  NO FISCALES " & d.NonFiscal & "  CANCELADOS " & d.Cancelled)
+        For group As Integer = 0 To 3
+            Print(receiptNames(group) & "  " & Money(d.Net(group)) & "  ITBIS " & Money(d.Itbis(group)))
+        Next
+        Print("DESCUENTOS " & Money(d.Discounts) & "  DONACIONES " & Money(d.Donations) & "  PAGADO " & Money(d.Paid))
+    End Sub
 
     Private Sub PrintTotals(ByVal r As Receipt)
         Print("SUBTOTAL  " & Money(r.Net()))
