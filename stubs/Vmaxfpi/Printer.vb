@@ -202,7 +202,10 @@ Friend Module Printer
                 Dim high As Long = If(byDate, DateNumber(4), Number(4))
                 If low > high Then Throw New Refusal(REFUSED_VALUE)
                 Dim within As Func(Of String, Integer, Boolean) =
-                    Function(dayDate, number) low <= If(byDate, CLng(dayDate), number) AndAlso If(byDate, CLng(dayDate), number) <= high
+                    Function(dayDate, number)
+                        Dim key As Long = If(byDate, CLng(dayDate), number)
+                        Return low <= key AndAlso key <= high
+                    End Function
                 If command < &H950 Then
                     report = New Queue(Of Object)(closings.Where(Function(d) within(d.ZDate, d.Number)))
                     reportNext = &H920
