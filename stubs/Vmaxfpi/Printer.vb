@@ -79,7 +79,6 @@ Friend Module Printer
     Private current As Receipt
     Private lastClosed As Receipt
     Private nextNif As Integer = 1
-    Private fiscalIssued As Integer
     Private nonFiscalIssued As Integer
     Private ReadOnly closings As New List(Of Day)
     Private ReadOnly transactions As New List(Of Receipt)
@@ -118,7 +117,7 @@ Friend Module Printer
                 Put(10, "VMX-T80")
                 Put(11, "Stand-in thermal printer")
                 Put(12, closings.Count)
-                Put(13, fiscalIssued)
+                Put(13, transactions.Count)
                 Put(14, nonFiscalIssued)
             Case &H402
                 Put(5, serial)
@@ -130,8 +129,9 @@ Friend Module Printer
                 End If
                 clockOffset = time - DateTime.Now
             Case &H502
-                Put(5, Clock().ToString("yyyyMMdd"))
-                Put(6, Clock().ToString("HHmmss"))
+                Dim time As DateTime = Clock()
+                Put(5, time.ToString("yyyyMMdd"))
+                Put(6, time.ToString("HHmmss"))
             Case &H503
                 Dim text As String = Field(3) & Field(4) & inventory
                 If Field(18) <> Format(Library.Fletcher16(text, Len(text), ""), "00000") Then Throw New Refusal(&H301)
@@ -173,8 +173,9 @@ Friend Module Printer
                 Print("[drawer " & drawer & " opened]")
             Case &H801
                 If openDocument <> 0 Then Throw New Refusal(DOCUMENT_OPEN)
-                today.ZDate = Clock().ToString("yyyyMMdd")
-                today.ZTime = Clock().ToString("HHmmss")
+                Dim time As DateTime = Clock()
+                today.ZDate = time.ToString("yyyyMMdd")
+                today.ZTime = time.ToString("HHmmss")
                 closings.Add(today)
                 PrintDay("REPORTE Z " & today.Number, today)
                 Put(5, today.Number)
@@ -247,7 +248,9 @@ Friend Module Printer
                 PrintLines({Field(8), Field(9), Field(10)})
             Case &HA02
                 Dim r As Receipt = OpenReceipt()
-                Dim amount As Long = Number(13) * Number(14)
+                Dim quantity As Long = Number(13)
+                Dim price As Long = Number(14)
+                Dim amount As Long = quantity * price
                 Dim rate As Long = Number(15)
                 If rate > 999 Then Throw New Refusal(REFUSED_VALUE)
                 Dim tax As Long = (amount * rate + 500) \ 1000
@@ -271,7 +274,7 @@ Friend Module Printer
                         End If
                 End Select
                 PrintLines(request.Skip(2).Take(10))
-                Print(Number(13) & " x " & Money(Number(14)) & "  " & Money(amount) & If(OptionByte() = 1, "-", ""))
+                Print(quantity & " x " & Money(price) & "  " & Money(amount) & If(OptionByte() = 1, "-", ""))
             Case &HA03
                 Put(5, OpenReceipt().Due())
             Case &HA04
@@ -306,7 +309,6 @@ Friend Module Printer
                 r.State = 2
                 openDocument = 0
                 lastClosed = r
-                fiscalIssued += 1
                 today.Fiscal += 1
                 today.Net(r.Type Mod 4) += r.Net()
                 today.Itbis(r.Type Mod 4) += r.Itbis
@@ -444,7 +446,8 @@ Friend Module Printer
 
     ''' <summary>A new day, opened now, that will get the next Z number.</summary>
     Private Function NewDay() As Day
-        Return New Day With {.OpenDate = Clock().ToString("yyyyMMdd"), .OpenTime = Clock().ToString("HHmmss"), .Number = closings.Count + 1}
+        Dim time As DateTime = Clock()
+        Return New Day With {.OpenDate = time.ToString("yyyyMMdd"), .OpenTime = time.ToString("HHmmss"), .Number = closings.Count + 1}
     End Function
 
     Private Sub PrintDay(ByVal title As String, ByVal d As Day)
