@@ -428,11 +428,9 @@ Public Class VmaxComClass
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
                 Try
-                    ' This status read combines bytes 0 and 1 of the UTF-16 array, which are the
-                    ' low and high byte of the first character only. A first character of 0x03
-                    ' gives 3 * 256 + 0 = 768, and the second character never enters the value.
-                    ' Zero means SUCCESS.
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    ' This status read joins bytes 0 and 2 of the UTF-16 array, the low bytes of
+                    ' the first and second characters: 0x01 0x02 gives 258. Zero means SUCCESS.
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 Catch ex As Exception
                     lRetVal = 99999
                 End Try
@@ -450,7 +448,7 @@ Public Class VmaxComClass
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
                     Try
-                        lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                        lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                     Catch ex As Exception
                         lRetVal = 99999
                     End Try
@@ -515,7 +513,7 @@ Public Class VmaxComClass
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
                 Try
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 Catch ex As Exception
                     lRetVal = 99999
                 End Try
@@ -527,7 +525,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
         End If
@@ -569,7 +567,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -578,7 +576,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             Else
                 sMessage = Space(200)
@@ -653,6 +651,9 @@ Public Class VmaxComClass
 
         'LLamada a las funciones de lectura de serial e Inventario
         lRetVal = ObtenerDatosSerializacion()
+        If lRetVal <> SUCCESS Then
+            Return lRetVal
+        End If
 
         'VALIDACIÓN DE LOS CAMPOS DE ENTRADA
 
@@ -801,7 +802,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -810,7 +811,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             Else
                 sMessage = Space(200)
@@ -973,7 +974,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -982,7 +983,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
         End If
@@ -1027,7 +1028,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -1036,7 +1037,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             Else
                 sMessage = Space(150)
@@ -1114,7 +1115,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -1123,7 +1124,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
         End If
@@ -1165,7 +1166,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -1174,7 +1175,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             Else
                 sMessage = Space(150)
@@ -1226,7 +1227,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -1235,7 +1236,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
         End If
@@ -1319,7 +1320,7 @@ Public Class VmaxComClass
 
         lRetVal = AddMessageField(sMessage1, 2) 'secuencia de escape
         lRetVal = AddMessageField(sMessage2, 2) 'length en 2 bytes
-        lRetVal = AddMessageField(CStr(iCantidadLinAv), 2)
+        lRetVal = AddMessageField(CStr(iCantidadLinAv), Len(CStr(iCantidadLinAv)))
 
         lRetVal = SendSerialMessage()
 
@@ -1334,7 +1335,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -1343,7 +1344,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
 
@@ -1388,7 +1389,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -1397,7 +1398,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
 
@@ -1440,7 +1441,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -1449,7 +1450,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             Else
                 sMessage = Space(200)
@@ -1499,7 +1500,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -1508,7 +1509,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
 
@@ -1552,7 +1553,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 ' Unlike the other commands, an empty result field counts as success here, so the
                 ' data fields are still read.
@@ -1806,7 +1807,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
 
@@ -1888,7 +1889,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -1897,7 +1898,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             Else
                 'Recorremos los cierres X y extraemos el pago total de cada Z en el rango
@@ -1924,7 +1925,7 @@ Public Class VmaxComClass
                         lRetVal = GetMessageField(sMessage, lMessageLength, 3)
                         mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                         If lMessageLength > 0 Then
-                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                         Else
                             lRetVal = 99999
                         End If
@@ -1933,7 +1934,7 @@ Public Class VmaxComClass
                             lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                             If lMessageLength > 0 Then
-                                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                             End If
                         Else
                             sMessage = Space(150)
@@ -1968,7 +1969,7 @@ Public Class VmaxComClass
                     lRetVal = GetMessageField(sMessage, lMessageLength, 3)
                     mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                     If lMessageLength > 0 Then
-                        lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                        lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                     Else
                         lRetVal = 99999
                     End If
@@ -1977,7 +1978,7 @@ Public Class VmaxComClass
                         lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                         mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                         If lMessageLength > 0 Then
-                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                         End If
                     End If
                 End If
@@ -2046,7 +2047,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -2055,7 +2056,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             Else
 
@@ -2081,7 +2082,7 @@ Public Class VmaxComClass
                         lRetVal = GetMessageField(sMessage, lMessageLength, 3)
                         mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                         If lMessageLength > 0 Then
-                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                         Else
                             lRetVal = 99999
                         End If
@@ -2090,7 +2091,7 @@ Public Class VmaxComClass
                             lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                             If lMessageLength > 0 Then
-                                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                             End If
                         Else
                             sMessage = Space(150)
@@ -2124,7 +2125,7 @@ Public Class VmaxComClass
                     lRetVal = GetMessageField(sMessage, lMessageLength, 3)
                     mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                     If lMessageLength > 0 Then
-                        lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                        lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                     Else
                         lRetVal = 99999
                     End If
@@ -2133,7 +2134,7 @@ Public Class VmaxComClass
                         lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                         mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                         If lMessageLength > 0 Then
-                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                         End If
                     End If
                 End If
@@ -2204,6 +2205,7 @@ Public Class VmaxComClass
             ' The loop starts at 0, so iCantLineas + 1 requests are sent: a count of 3 sends 4.
             For lgLoop = 0 To iCantLineas
 
+                PurgeMessage()
                 sMessage1 = Chr(9) & Chr(112)
                 sMessage2 = Chr(0) & Chr(0)
 
@@ -2289,6 +2291,7 @@ Public Class VmaxComClass
 
             For lgLoop = 0 To iCantLineas
 
+                PurgeMessage()
                 sMessage1 = Chr(9) & Chr(112)
                 sMessage2 = Chr(0) & Chr(0)
 
@@ -2381,9 +2384,7 @@ Public Class VmaxComClass
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
                 ' Bytes 0 and 2 are the low bytes of the first and second characters, so
-                ' characters 0x00 0x05 give 5. The receipt commands from here through the comment
-                ' lines read status this way. The configuration, report and non-fiscal document
-                ' commands use bytes 0 and 1.
+                ' characters 0x00 0x05 give 5. Every command reads its status this way.
                 lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
@@ -3713,6 +3714,10 @@ Public Class VmaxComClass
 
             sMessage2 = Chr(nCaracterEspecial(0)) & Chr(nCaracterEspecial(1)) & Chr(nCaracterEspecial(2)) & Chr(nCaracterEspecial(3)) & Chr(nCaracterEspecial(4)) & Chr(nCaracterEspecial(5)) & Chr(nCaracterEspecial(6)) & Chr(nCaracterEspecial(7))
 
+        Else
+
+            sMessage2 = ""
+
         End If
 
         sMessage2 = sMessage2 + lineaComen
@@ -3778,6 +3783,7 @@ Public Class VmaxComClass
         Loop While lRetVal = IDLE
 
 
+        lRetVal = GetLastCommError()
         If lRetVal = SUCCESS Then
             sMessage = Space(200)
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
@@ -3943,7 +3949,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -3952,7 +3958,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
         End If
@@ -3994,7 +4000,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -4003,7 +4009,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
         End If
@@ -4086,6 +4092,10 @@ Public Class VmaxComClass
 
             sMessage2 = Chr(nCaracterEspecial(0)) & Chr(nCaracterEspecial(1)) & Chr(nCaracterEspecial(2)) & Chr(nCaracterEspecial(3)) & Chr(nCaracterEspecial(4)) & Chr(nCaracterEspecial(5)) & Chr(nCaracterEspecial(6)) & Chr(nCaracterEspecial(7))
 
+        Else
+
+            sMessage2 = ""
+
         End If
 
         sMessage2 = sMessage2 + sLinea
@@ -4105,9 +4115,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                ' The non-fiscal status read uses bytes 0 and 1, while the rich comment line uses
-                ' bytes 0 and 2.
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -4116,7 +4124,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
         End If
@@ -4159,7 +4167,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -4168,7 +4176,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
         End If
@@ -4211,7 +4219,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
             Else
                 lRetVal = 99999
             End If
@@ -4220,7 +4228,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(1))
+                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
                 End If
             End If
         End If

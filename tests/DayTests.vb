@@ -117,7 +117,7 @@ Public Class DayTests
         Assert.Equal(0UI, printer.LineaDNF("VALE POR 100.00"))
         Assert.Equal(0UI, printer.CerrarDNF())
         Assert.EndsWith("DOCUMENTO NO FISCAL" & vbLf & "VALE POR 100.00" & vbLf, Paper())
-        Assert.Equal(512UI, printer.LineaDNF("SIN DOCUMENTO"))
+        Assert.Equal(514UI, printer.LineaDNF("SIN DOCUMENTO"))
     End Sub
 
     <Fact>
@@ -142,11 +142,11 @@ Public Class DayTests
     <Fact>
     Public Sub ReportsAndDocumentsAreRefusedOutOfTurn()
         Sell(0, 1000, 0)
-        Assert.Equal(512UI, printer.ReporteZ(0))
-        Assert.Equal(512UI, printer.AbrirDNF())
+        Assert.Equal(513UI, printer.ReporteZ(0))
+        Assert.Equal(513UI, printer.AbrirDNF())
         printer.CancelarCF()
-        Assert.Equal(256UI, printer.INFCierreZPorCierreZ(0, 5, 3))
-        Assert.Equal(256UI, printer.INFCierreZPorFecha(0, "20261231", "20260101"))
+        Assert.Equal(258UI, printer.INFCierreZPorCierreZ(0, 5, 3))
+        Assert.Equal(258UI, printer.INFCierreZPorFecha(0, "20261231", "20260101"))
     End Sub
 
 End Class

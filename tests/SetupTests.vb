@@ -33,7 +33,7 @@ Public Class SetupTests
         Assert.Equal(0UI, printer.ConfigModoOperacion(1))
         Assert.Equal(0UI, printer.ObtenerModoDeConfiguracion())
         Assert.Equal(1UI, printer.lModo)
-        Assert.Equal(256UI, printer.ConfigModoOperacion(2))
+        Assert.Equal(258UI, printer.ConfigModoOperacion(2))
         Assert.Equal(0UI, printer.ConfigModoOperacion(0))
         printer.ObtenerModoDeConfiguracion()
         Assert.Equal(0UI, printer.lModo)
@@ -55,7 +55,7 @@ Public Class SetupTests
         Assert.Equal(0UI, printer.ObtenerFechaHora())
         Assert.Equal("20270102", printer.Fecha)
         Assert.StartsWith("0304", printer.Hora)
-        Assert.Equal(256UI, printer.ConfigurarFechaHora("20270230", "030405"))
+        Assert.Equal(258UI, printer.ConfigurarFechaHora("20270230", "030405"))
         Assert.Equal(0UI, printer.ConfigurarFechaHora(Now.ToString("yyyyMMdd"), Now.ToString("HHmmss")))
     End Sub
 
@@ -92,7 +92,7 @@ Public Class SetupTests
         Assert.Equal(0UI, printer.ConfigLineasEncabezado(2, ""))
         Assert.Equal(0UI, printer.ObtenerLineasEncabezado(2))
         Assert.Equal(StrDup(48, Chr(255)), printer.lineaEncabezado)
-        Assert.Equal(256UI, printer.ConfigLineasEncabezado(9, "NO"))
+        Assert.Equal(258UI, printer.ConfigLineasEncabezado(9, "NO"))
     End Sub
 
     <Fact>
@@ -103,21 +103,21 @@ Public Class SetupTests
         Assert.Equal(0UI, printer.ConfigLineasCola(4, ""))
         Assert.Equal(0UI, printer.ObtenerLineasCola(4))
         Assert.Equal(StrDup(48, Chr(255)), printer.lineaCola)
-        Assert.Equal(256UI, printer.ObtenerLineasCola(5))
+        Assert.Equal(258UI, printer.ObtenerLineasCola(5))
     End Sub
 
     <Fact>
     Public Sub AvanzarPapelPrintsEmptyLines()
         Assert.Equal(0UI, printer.AvanzarPapel(3))
         Assert.Equal(vbLf & vbLf & vbLf, Paper())
-        Assert.Equal(256UI, printer.AvanzarPapel(26))
+        Assert.Equal(258UI, printer.AvanzarPapel(26))
     End Sub
 
     <Fact>
     Public Sub AbrirCajonDineroOpensDrawerOneOrTwo()
         Assert.Equal(0UI, printer.AbrirCajonDinero(2))
         Assert.Contains("drawer 2", Paper())
-        Assert.Equal(256UI, printer.AbrirCajonDinero(3))
+        Assert.Equal(258UI, printer.AbrirCajonDinero(3))
     End Sub
 
 End Class
