@@ -184,7 +184,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         ' The native calls take no handle, so the message being built is held inside vmaxfpi.dll.
@@ -280,7 +279,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -404,7 +402,6 @@ Public Class VmaxComClass
         Dim sMessage As String
         Dim sMessage1 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -486,7 +483,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -544,7 +540,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -621,17 +616,12 @@ Public Class VmaxComClass
         'sITBIS_8 (2 bytes)
         'sITBIS_9 (2 bytes)
         'sITBIS_10 (2 bytes)
-        Dim mypByte() As Byte
-        Dim sMessage As String
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim sCadena As String
         Dim checksum As UInt16
         Dim sFinal As String
         Dim lRetVal As UInt32
-
-        Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
 
         ' Any parm other than the two literals is refused with PRO_RESP_COMM (3) before anything
         ' is sent to the printer.
@@ -780,7 +770,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -914,7 +903,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim totalLine As Integer
         Dim lRetVal As UInt32
         Dim pad As String
@@ -1005,7 +993,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
         PurgeMessage()
         sMessage1 = Chr(5) & Chr(9)
@@ -1067,10 +1054,8 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
         Dim totalLine As Integer
-        Dim Padded As String
         Dim pad As String
 
         ObtenerCaracteristicasFiscales()
@@ -1143,7 +1128,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -1203,7 +1187,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -1255,7 +1238,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -1311,7 +1293,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -1365,7 +1346,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -1419,7 +1399,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -1477,7 +1456,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -1531,7 +1509,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -1835,10 +1812,7 @@ Public Class VmaxComClass
         Dim sMessage2 As String
         Dim sRetornoZ As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
-        Dim lNumReportes As Int32
-        Dim lPagoTotal As UInt32
         Dim cantidadZ As UInt32
 
         PurgeMessage()
@@ -2004,10 +1978,7 @@ Public Class VmaxComClass
         Dim sMessage2 As String
         Dim sRetornoZ As String
         Dim lMessageLength As Int64
-        Dim lMessageAvailable As Int64
         Dim lRetVal As Int64
-        Dim lNumReportes As UInt32
-        Dim lPagoTotal As UInt32
         Dim cantidadZ As UInt32
 
         PurgeMessage()
@@ -2159,12 +2130,10 @@ Public Class VmaxComClass
         'sFFin (8 bytes)
         Dim lgLoop As Int32
         Dim iCantLineas As UInt16
-        Dim mypByte() As Byte
         Dim sMessage As String
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As Int64
-        Dim lMessageAvailable As Int64
         Dim lRetVal As Int64
 
         PurgeMessage()
@@ -2249,12 +2218,10 @@ Public Class VmaxComClass
 
         Dim iCantLineas As UInt16
         Dim lgLoop As Integer
-        Dim mypByte() As Byte
         Dim sMessage As String
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As Int64
-        Dim lMessageAvailable As Int64
         Dim lRetVal As Int64
 
 
@@ -2347,7 +2314,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -2428,7 +2394,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
         Dim secuencia As UInt16
         'Verifica la opcion requerida para comprobantes con impresora externa
@@ -2527,7 +2492,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
 
@@ -2594,7 +2558,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
 
@@ -2663,7 +2626,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -2728,7 +2690,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -2815,7 +2776,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
 
@@ -2900,7 +2860,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -2953,7 +2912,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
 
@@ -3288,7 +3246,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -3527,7 +3484,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -3590,7 +3546,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -3691,9 +3646,7 @@ Public Class VmaxComClass
         Dim sMessage As String
         Dim sMessage1 As String
         Dim sMessage2 As String
-        Dim sretornoXML As String
         Dim lMessageLength As Int64
-        Dim lMessageAvailable As Int64
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -3765,7 +3718,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
 
@@ -3847,7 +3799,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
 
@@ -3928,7 +3879,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -3976,7 +3926,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -4074,7 +4023,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
         PurgeMessage()
@@ -4142,7 +4090,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
 
@@ -4194,7 +4141,6 @@ Public Class VmaxComClass
         Dim sMessage1 As String
         Dim sMessage2 As String
         Dim lMessageLength As UInt32
-        Dim lMessageAvailable As UInt32
         Dim lRetVal As UInt32
 
 
