@@ -1534,7 +1534,7 @@ Public Class VmaxComClass
             Else
                 ' Unlike the other commands, an empty result field counts as success here, so the
                 ' data fields are still read.
-                lRetVal = 0
+                lRetVal = SUCCESS
             End If
             If lRetVal = SUCCESS Then
 
@@ -3590,9 +3590,9 @@ Public Class VmaxComClass
     ''' </summary>
     Public Function LineaComentarioTextoEnriquecido(ByVal lineaComen As String, ByVal m_bNegrita As Boolean, ByVal m_bDobleAlto As Boolean, ByVal m_bDobleAncho As Boolean, ByVal m_bSubrayado As Boolean, ByVal m_bReducido As Boolean, ByVal m_bCodigoBarra As Boolean, ByVal nTipoCodigoBarra As UInt16, ByVal m_strAlto As String, ByVal m_nAncho As String, ByVal m_nImprime As UInt16) As UInt32
         Dim nCaracterEspecial(512) As Byte
-        ' The prefix starts with two 27 bytes; byte 2 carries the style bits.
-        nCaracterEspecial(0) = 27
-        nCaracterEspecial(1) = 27
+        ' The prefix starts with two ESC bytes; byte 2 carries the style bits.
+        nCaracterEspecial(0) = ESC
+        nCaracterEspecial(1) = ESC
 
         If (m_bNegrita = True) Then
 
@@ -3973,8 +3973,8 @@ Public Class VmaxComClass
     Public Function LineaDNF_TextoEnriquecido(ByVal sLinea As String, ByVal m_bNegrita As Boolean, ByVal m_bDobleAlto As Boolean, ByVal m_bDobleAncho As Boolean, ByVal m_bSubrayado As Boolean, ByVal m_bReducido As Boolean, ByVal m_bCodigoBarra As Boolean, ByVal nTipoCodigoBarra As UInt16, ByVal m_strAlto As String, ByVal m_nAncho As String, ByVal m_nImprime As UInt16) As UInt32
 
         Dim nCaracterEspecial(512) As Byte
-        nCaracterEspecial(0) = 27
-        nCaracterEspecial(1) = 27
+        nCaracterEspecial(0) = ESC
+        nCaracterEspecial(1) = ESC
 
         If (m_bNegrita = True) Then
 
