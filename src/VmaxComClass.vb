@@ -219,7 +219,7 @@ Public Class VmaxComClass
                     ' This joins the low bytes of the first two characters, the first as the high
                     ' byte. Characters 0x12 and 0x34 give UTF-16 bytes 12 00 34 00, and 0x12 * 256
                     ' + 0x34 = 4660. An array too short to index ends in the Catch and stores 0.
-                    EstatusImpresora = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    EstatusImpresora = mypByte(0) * 256 + mypByte(2)
                 Catch ex As Exception
                     EstatusImpresora = 0
                 End Try
@@ -231,7 +231,7 @@ Public Class VmaxComClass
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
                 Try
-                    EstatusFiscal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    EstatusFiscal = mypByte(0) * 256 + mypByte(2)
                 Catch ex As Exception
                     EstatusFiscal = 0
                 End Try
@@ -243,7 +243,7 @@ Public Class VmaxComClass
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
                 Try
-                    Respuesta = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    Respuesta = mypByte(0) * 256 + mypByte(2)
                 Catch ex As Exception
                     Respuesta = 0
                 End Try
@@ -255,7 +255,7 @@ Public Class VmaxComClass
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
                 Try
-                    CodigoRespuesta = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    CodigoRespuesta = mypByte(0) * 256 + mypByte(2)
                 Catch ex As Exception
                     CodigoRespuesta = 0
                 End Try
@@ -427,7 +427,7 @@ Public Class VmaxComClass
                 Try
                     ' This status read joins bytes 0 and 2 of the UTF-16 array, the low bytes of
                     ' the first and second characters: 0x01 0x02 gives 258. Zero means SUCCESS.
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 Catch ex As Exception
                     lRetVal = 99999
                 End Try
@@ -445,7 +445,7 @@ Public Class VmaxComClass
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
                     Try
-                        lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                        lRetVal = mypByte(0) * 256 + mypByte(2)
                     Catch ex As Exception
                         lRetVal = 99999
                     End Try
@@ -509,7 +509,7 @@ Public Class VmaxComClass
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
                 Try
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 Catch ex As Exception
                     lRetVal = 99999
                 End Try
@@ -521,7 +521,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
         End If
@@ -562,7 +562,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -571,7 +571,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 sMessage = Space(200)
@@ -726,9 +726,9 @@ Public Class VmaxComClass
         ' The UInt16 checksum is written in decimal and left-padded with zeros to five digits:
         ' 1234 becomes "01234", and 65535 stays "65535". Five digits is the most a UInt16 needs,
         ' so the Mid length never drops below 0.
-        sCadena = CUInt(checksum)
+        sCadena = CStr(checksum)
         sFinal = Mid("00000", 1, 5 - Len(sCadena)) + sCadena
-        lRetVal = AddMessageField(sFinal, (Len(sFinal)))
+        lRetVal = AddMessageField(sFinal, Len(sFinal))
 
         lRetVal = SendSerialMessage()
 
@@ -791,7 +791,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -800,7 +800,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 sMessage = Space(200)
@@ -962,7 +962,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -971,7 +971,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
         End If
@@ -1015,7 +1015,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -1024,7 +1024,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 sMessage = Space(150)
@@ -1100,7 +1100,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -1109,7 +1109,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
         End If
@@ -1150,7 +1150,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -1159,7 +1159,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 sMessage = Space(150)
@@ -1210,7 +1210,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -1219,7 +1219,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
         End If
@@ -1316,7 +1316,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -1325,7 +1325,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
 
@@ -1369,7 +1369,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -1378,7 +1378,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
 
@@ -1420,7 +1420,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -1429,7 +1429,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 sMessage = Space(200)
@@ -1478,7 +1478,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -1487,7 +1487,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
 
@@ -1530,7 +1530,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 ' Unlike the other commands, an empty result field counts as success here, so the
                 ' data fields are still read.
@@ -1784,7 +1784,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
 
@@ -1863,7 +1863,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -1872,7 +1872,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 'Recorremos los cierres X y extraemos el pago total de cada Z en el rango
@@ -1899,7 +1899,7 @@ Public Class VmaxComClass
                         lRetVal = GetMessageField(sMessage, lMessageLength, 3)
                         mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                         If lMessageLength > 0 Then
-                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                            lRetVal = mypByte(0) * 256 + mypByte(2)
                         Else
                             lRetVal = 99999
                         End If
@@ -1908,7 +1908,7 @@ Public Class VmaxComClass
                             lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                             If lMessageLength > 0 Then
-                                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                                lRetVal = mypByte(0) * 256 + mypByte(2)
                             End If
                         Else
                             sMessage = Space(150)
@@ -1943,7 +1943,7 @@ Public Class VmaxComClass
                     lRetVal = GetMessageField(sMessage, lMessageLength, 3)
                     mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                     If lMessageLength > 0 Then
-                        lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                        lRetVal = mypByte(0) * 256 + mypByte(2)
                     Else
                         lRetVal = 99999
                     End If
@@ -1952,7 +1952,7 @@ Public Class VmaxComClass
                         lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                         mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                         If lMessageLength > 0 Then
-                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                            lRetVal = mypByte(0) * 256 + mypByte(2)
                         End If
                     End If
                 End If
@@ -2018,7 +2018,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -2027,7 +2027,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
 
@@ -2053,7 +2053,7 @@ Public Class VmaxComClass
                         lRetVal = GetMessageField(sMessage, lMessageLength, 3)
                         mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                         If lMessageLength > 0 Then
-                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                            lRetVal = mypByte(0) * 256 + mypByte(2)
                         Else
                             lRetVal = 99999
                         End If
@@ -2062,7 +2062,7 @@ Public Class VmaxComClass
                             lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                             If lMessageLength > 0 Then
-                                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                                lRetVal = mypByte(0) * 256 + mypByte(2)
                             End If
                         Else
                             sMessage = Space(150)
@@ -2096,7 +2096,7 @@ Public Class VmaxComClass
                     lRetVal = GetMessageField(sMessage, lMessageLength, 3)
                     mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                     If lMessageLength > 0 Then
-                        lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                        lRetVal = mypByte(0) * 256 + mypByte(2)
                     Else
                         lRetVal = 99999
                     End If
@@ -2105,7 +2105,7 @@ Public Class VmaxComClass
                         lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                         mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                         If lMessageLength > 0 Then
-                            lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                            lRetVal = mypByte(0) * 256 + mypByte(2)
                         End If
                     End If
                 End If
@@ -2288,7 +2288,7 @@ Public Class VmaxComClass
 
         lRetVal = GetLastCommError()
 
-        INFTransacPorCierreZ = CUInt(lRetVal)
+        INFTransacPorCierreZ = lRetVal
 
     End Function
 
@@ -2351,7 +2351,7 @@ Public Class VmaxComClass
             If lMessageLength > 0 Then
                 ' Bytes 0 and 2 are the low bytes of the first and second characters, so
                 ' characters 0x00 0x05 give 5. Every command reads its status this way.
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -2360,7 +2360,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
 
@@ -2438,7 +2438,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -2447,7 +2447,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
 
@@ -2529,7 +2529,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -2538,7 +2538,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
         End If
@@ -2581,7 +2581,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -2590,7 +2590,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 sMessage = Space(150)
@@ -2650,7 +2650,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -2659,7 +2659,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 sMessage = Space(150)
@@ -2722,7 +2722,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -2731,7 +2731,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
 
@@ -2805,7 +2805,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -2814,7 +2814,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 sMessage = Space(200)
@@ -2881,7 +2881,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -2890,7 +2890,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
 
@@ -2937,7 +2937,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -2946,7 +2946,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
 
@@ -3268,7 +3268,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -3277,7 +3277,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
 
@@ -3507,7 +3507,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -3516,7 +3516,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 sMessage = Space(200)
@@ -3567,7 +3567,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -3576,7 +3576,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
 
@@ -3689,7 +3689,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -3698,7 +3698,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
 
@@ -3741,7 +3741,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -3750,7 +3750,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 sMessage = Space(200)
@@ -3822,7 +3822,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -3831,7 +3831,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             Else
                 sMessage = Space(200)
@@ -3899,7 +3899,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -3908,7 +3908,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
         End If
@@ -3949,7 +3949,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -3958,7 +3958,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
         End If
@@ -4063,7 +4063,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -4072,7 +4072,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
         End If
@@ -4114,7 +4114,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -4123,7 +4123,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
         End If
@@ -4165,7 +4165,7 @@ Public Class VmaxComClass
             lRetVal = GetMessageField(sMessage, lMessageLength, 3)
             mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
             If lMessageLength > 0 Then
-                lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                lRetVal = mypByte(0) * 256 + mypByte(2)
             Else
                 lRetVal = 99999
             End If
@@ -4174,7 +4174,7 @@ Public Class VmaxComClass
                 lRetVal = GetMessageField(sMessage, lMessageLength, 4)
                 mypByte = System.Text.Encoding.Unicode.GetBytes(sMessage)
                 If lMessageLength > 0 Then
-                    lRetVal = CULng(mypByte(0)) * 256 + CULng(mypByte(2))
+                    lRetVal = mypByte(0) * 256 + mypByte(2)
                 End If
             End If
         End If
