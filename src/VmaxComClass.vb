@@ -719,10 +719,8 @@ Public Class VmaxComClass
         ' covers Inventario as read from the printer, not anything passed in.
         sCadena = sRazonSocial + sNumRNC + Inventario
 
-        Dim lNumDigitos As UInt32 = Len(sCadena)
-
         ' Calcular número de verificación por el algoritmo Fletcher de módulo 65535  
-        checksum = Fletcher16(sCadena, lNumDigitos, "<CHECKSUM_KEY>")
+        checksum = Fletcher16(sCadena, Len(sCadena), "<CHECKSUM_KEY>")
         ' The UInt16 checksum is written in decimal and left-padded with zeros to five digits:
         ' 1234 becomes "01234", and 65535 stays "65535". Five digits is the most a UInt16 needs,
         ' so the Mid length never drops below 0.
@@ -2323,10 +2321,8 @@ Public Class VmaxComClass
         lRetVal = AddMessageField(sMessage1, 2) 'secuencia de escape
         lRetVal = AddMessageField(sMessage2, 2) 'length en 2 bytes
 
-        Dim forma_enviar As String
         ' The logo number goes as two digits, so 5 becomes "05".
-        forma_enviar = Format(iLogo, "00")
-        lRetVal = AddMessageField(forma_enviar, 2) '2 bytes
+        lRetVal = AddMessageField(Format(iLogo, "00"), 2) '2 bytes
 
         ' An empty field is sent between the logo and the branch. The fields after it follow in
         ' fixed order, each sent at its own length without padding.
@@ -2415,9 +2411,7 @@ Public Class VmaxComClass
         lRetVal = AddMessageField(sMessage1, 2) 'secuencia de escape
         lRetVal = AddMessageField(sMessage2, 2) 'length en 2 bytes
 
-        Dim forma_enviar As String
-        forma_enviar = Format(iLogo, "00")
-        lRetVal = AddMessageField(forma_enviar, 2) '2 bytes
+        lRetVal = AddMessageField(Format(iLogo, "00"), 2) '2 bytes
 
         lRetVal = AddMessageField(sMessage, 0) 'ITBIS redundante para cada línea
         lRetVal = AddMessageField(sSucursal, Len(sSucursal))
@@ -4186,14 +4180,11 @@ Public Class VmaxComClass
     ''' The baud rate is fixed at 9600; only the port number comes from the caller.
     ''' </summary>
     Public Function AbrirPuerto(ByVal numPuerto As UInt16) As UInt32
-        Dim lRetVal As UInt32 = OpenSerialPort(numPuerto, 9600)
-        AbrirPuerto = lRetVal
+        AbrirPuerto = OpenSerialPort(numPuerto, 9600)
     End Function
 
     Public Function CerrarPuerto() As UInt32
-
-        Dim lRetVal As UInt32 = CloseSerialPort()
-        CerrarPuerto = lRetVal
+        CerrarPuerto = CloseSerialPort()
     End Function
 
 
