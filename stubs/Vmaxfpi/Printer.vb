@@ -1,5 +1,3 @@
-Imports System.Globalization
-
 ''' <summary>
 ''' Stand-in for the fiscal printer behind vmaxfpi.dll: a plain in-memory printer, one per process,
 ''' that answers the requests VmaxComClass sends as ../shared/printer-standin.md describes. What it
